@@ -25,8 +25,9 @@ Public Module BackEnd
             Sayaclar.Clear()
             For Each line In IO.File.ReadAllLines(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sablonlar.txt"))
                 Dim f = line.Split(New Char() {";"c}, 4)
-                Sablonlar(f(0) & ";" & f(1) & ";" & f(2)) = f(3)
-                Sayaclar(f(0) & ";" & f(1) & ";" & f(2)) = 0
+                Dim key = f(0) & ";" & f(1) & ";" & f(2)
+                Sablonlar(key) = f(3)
+                Sayaclar(key) = 0
             Next
         End SyncLock
         Dim server As New WebSocketServer(System.Net.IPAddress.Loopback, port)
