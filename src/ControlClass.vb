@@ -212,6 +212,7 @@ Public Class ControlClass
         WriteDebugLog("Connection Begin")
         Try
             waitsleep = True
+            GetConnection = False
             scClient = New WebSocket("ws://" & ip & ":" & Port)
             scClient.Open()
 
@@ -224,8 +225,8 @@ Public Class ControlClass
             WriteDebugLog("Connection End False")
             Return False
         End Try
-        WriteDebugLog("Connection End True")
-        Return True
+        WriteDebugLog("Connection End " & GetConnection)
+        Return GetConnection
     End Function
 
     Public Sub Close()

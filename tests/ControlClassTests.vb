@@ -56,7 +56,7 @@ Public Class ControlClassTests
         Dim opened, closed As Boolean
         AddHandler client.ConnectionOpen, Sub() opened = True
         AddHandler client.ConnectionClose, Sub() closed = True
-        client.Connection("127.0.0.1", Port)
+        Assert.True(client.Connection("127.0.0.1", Port))
         Assert.True(opened)
         Assert.True(client.GetConnection)
         client.Close()
@@ -67,7 +67,7 @@ Public Class ControlClassTests
         Assert.True(closed)
 
         Dim nowhere As New ControlClass
-        nowhere.Connection("127.0.0.1", FreePort())
+        Assert.False(nowhere.Connection("127.0.0.1", FreePort()))
         Assert.False(nowhere.GetConnection)
         Assert.NotEqual("", nowhere.ErrorString)
     End Sub
