@@ -349,7 +349,7 @@ Public Class ControlClass
 
 
         Dim SendDataString As String = "<#>" & CInt(fiyattipi1) & "<#>" & logomalzemeref & "<#>" & tarih & "<#>" & ambar & "<#>" & miktar & "<#>" & birimref & "<#>" & isyeri & "<#>"
-        scClient.Send("LogoObject|11||")
+        scClient.Send("LogoObject|" & LogoObjectControlType.LogoObject_GetStockPrice & "||")
         Dim SendByte As Byte() = CompressByte(System.Text.Encoding.UTF8.GetBytes(SendDataString))
         scClient.Send(SendByte, 0, SendByte.Length)
 
