@@ -311,7 +311,7 @@ Public Class ControlClass
 
         waitsleep = True
         Application.DoEvents()
-        scClient.Send("LogoObject|" & ControlType & "|" & CInt(DataType) & "|")
+        scClient.Send("LogoObject|" & ControlType & "|" & DataType & "|")
         Dim SendByte As Byte() = CompressByte(Data)
         scClient.Send(SendByte, 0, SendByte.Length)
         Application.DoEvents()
@@ -348,7 +348,7 @@ Public Class ControlClass
         waitsleep = True
 
 
-        Dim SendDataString As String = "<#>" & CInt(fiyattipi1) & "<#>" & logomalzemeref & "<#>" & tarih & "<#>" & ambar & "<#>" & miktar & "<#>" & birimref & "<#>" & isyeri & "<#>"
+        Dim SendDataString As String = "<#>" & fiyattipi1 & "<#>" & logomalzemeref & "<#>" & tarih & "<#>" & ambar & "<#>" & miktar & "<#>" & birimref & "<#>" & isyeri & "<#>"
         scClient.Send("LogoObject|" & LogoObjectControlType.LogoObject_GetStockPrice & "||")
         Dim SendByte As Byte() = CompressByte(System.Text.Encoding.UTF8.GetBytes(SendDataString))
         scClient.Send(SendByte, 0, SendByte.Length)

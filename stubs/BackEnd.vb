@@ -157,7 +157,7 @@ Public Class Session
                     Case LogoObjectControlType.LogoObject_GetStockPrice
                         Dim d = Split(data, "<#>")
                         Dim record As String = Nothing
-                        If Not Records.TryGetValue(CInt(ObjectDataObjectType.Malzeme) & "|" & d(2), record) Then Throw New Exception("No material " & d(2) & ".")
+                        If Not Records.TryGetValue(ObjectDataObjectType.Malzeme & "|" & d(2), record) Then Throw New Exception("No material " & d(2) & ".")
                         Dim doc As New Xml.XmlDocument
                         doc.LoadXml(record)
                         Dim inv = Globalization.CultureInfo.InvariantCulture
