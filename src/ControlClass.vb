@@ -531,7 +531,6 @@ Public Class ControlClass
 
     End Function
     Public Function SablonNoGuncelle() As Boolean
-        Dim sendString As String = "<#><#>"
         ErrorString = ""
         waitsleep = True
 
